@@ -133,7 +133,7 @@ Public Class frmBrowser
 
     Private Function Element(Id As String) As HtmlElement
         Element = Browser.Document.GetElementById(Id)
-        If Element Is Nothing Then Throw New Exception("Element '" & Id & "' not found on " & Browser.Url.ToString)
+        If Element Is Nothing Then Throw New Exception("Element '" & Id & "' not found")
     End Function
 
     Private Sub Navigate(Url As String)
