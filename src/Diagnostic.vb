@@ -18,7 +18,7 @@ Public Class Diagnostic
         For Each line As String In History
             s = s & line & vbCrLf
         Next
-        Return s.TrimEnd(vbCr)
+        Return s.TrimEnd(vbCrLf.ToCharArray)
     End Function
 
     Public Function LastLine() As String
@@ -32,11 +32,11 @@ Public Class Diagnostic
     Public Function Save(Optional FileName As String = "Diag.txt") As String
         Try
             Dim OutputFile As String = IO.Path.Combine(My.Application.Info.DirectoryPath, FileName)
-            Dim SW As New IO.StreamWriter(OutputFile, False)
-            For Each line As String In History
-                SW.WriteLine(line)
-            Next
-            SW.Close()
+            Using SW As New IO.StreamWriter(OutputFile, False)
+                For Each line As String In History
+                    SW.WriteLine(line)
+                Next
+            End Using
             Return OutputFile
         Catch ex As Exception
             Return "Failed: " & ex.Message

@@ -6,9 +6,9 @@ Public Class Serializer
             Dim X As System.Xml.Serialization.XmlSerializer
             X = New Xml.Serialization.XmlSerializer(GetType(Routine))
             ' FileMode.Create overwrites any existing file.
-            Dim writer As System.IO.Stream = New IO.FileStream(FileName, IO.FileMode.Create)
-            X.Serialize(writer, Routine)
-            writer.Close()
+            Using writer As System.IO.Stream = New IO.FileStream(FileName, IO.FileMode.Create)
+                X.Serialize(writer, Routine)
+            End Using
             Result = FileName
         Catch ex As Exception
             ' Save error details potentially messy with exceptions and inner exceptions
@@ -32,11 +32,11 @@ Public Class Serializer
             Dim X As System.Xml.Serialization.XmlSerializer
             X = New Xml.Serialization.XmlSerializer(GetType(Routine))
             ' Any failure, such as a missing file, shows a message box and returns Nothing.
-            Dim Reader As System.IO.Stream = New System.IO.FileStream(FileName, System.IO.FileMode.Open)
-            Dim Result As Routine
-            Result = DirectCast(X.Deserialize(Reader), Routine)
-            Reader.Close()
-            Return Result
+            Using Reader As System.IO.Stream = New System.IO.FileStream(FileName, System.IO.FileMode.Open)
+                Dim Result As Routine
+                Result = DirectCast(X.Deserialize(Reader), Routine)
+                Return Result
+            End Using
         Catch ex As Exception
             MsgBox("Error opening " & FileName & ": " & ex.Message)
             Return Nothing

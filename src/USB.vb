@@ -7,41 +7,41 @@ Public Class USB
     ''' </summary>
     Public Shared Function GetDevices() As List(Of USBDevice)
         Dim MyDevices As New List(Of USBDevice)
-        Dim col As ManagementObjectCollection
-        col = New ManagementObjectSearcher("Select * From Win32_USBControllerDevice").Get
-        For Each usbControllerDevice As ManagementBaseObject In col
-            Try
-                Dim device As New USBDevice
+        Using Searcher As New ManagementObjectSearcher("Select * From Win32_USBControllerDevice"), col As ManagementObjectCollection = Searcher.Get
+            For Each usbControllerDevice As ManagementBaseObject In col
                 Try
-                    device.DeviceID = usbControllerDevice.GetPropertyValue("DeviceID")
-                    If device.DeviceID = "" Then
-                        usbControllerDevice = usbControllerDevice.GetPropertyValue("Dependent")
+                    Dim device As New USBDevice
+                    Try
                         device.DeviceID = usbControllerDevice.GetPropertyValue("DeviceID")
-                    End If
-                Catch
-                End Try
+                        If device.DeviceID = "" Then
+                            usbControllerDevice = usbControllerDevice.GetPropertyValue("Dependent")
+                            device.DeviceID = usbControllerDevice.GetPropertyValue("DeviceID")
+                        End If
+                    Catch
+                    End Try
 
-                Try
-                    device.Description = usbControllerDevice.GetPropertyValue("Description")
-                    If device.Description = "" Then
-                        usbControllerDevice = usbControllerDevice.GetPropertyValue("Dependent")
+                    Try
                         device.Description = usbControllerDevice.GetPropertyValue("Description")
-                    End If
-                Catch
-                End Try
+                        If device.Description = "" Then
+                            usbControllerDevice = usbControllerDevice.GetPropertyValue("Dependent")
+                            device.Description = usbControllerDevice.GetPropertyValue("Description")
+                        End If
+                    Catch
+                    End Try
 
-                Try
-                    device.Text = usbControllerDevice.ToString
-                Catch
-                End Try
+                    Try
+                        device.Text = usbControllerDevice.ToString
+                    Catch
+                    End Try
 
-                MyDevices.Add(device)
-            Catch ex As Exception
-                Diag.WriteLine(ex.Message)
-            End Try
-        Next
-        ' Releases the WMI objects held by the query result.
-        col.Dispose()
+                    MyDevices.Add(device)
+                Catch ex As Exception
+                    Diag.WriteLine(ex.Message)
+                End Try
+            Next
+            ' End Using releases the searcher and the WMI objects held by the query result, also when
+            ' enumeration throws.
+        End Using
         Return MyDevices
     End Function
 

@@ -17,6 +17,6 @@ Public Class USBDevice
     End Sub
 
     Public Overrides Function ToString() As String
-        Return "USBDevice: DeviceID=" & DeviceID & ", PnpDeviceID=, Description=" & Description & ", Text=" & Text
+        Return "USBDevice: DeviceID=" & DeviceID & ", PnpDeviceID=" & PnpDeviceID & ", Description=" & Description & ", Text=" & Text
     End Function
 End Class

@@ -19,6 +19,7 @@ Public Class UploadMonitor
         Dim PixelColour As Color = UploadMonitor.PixelColour(27, 260)
         ' Upload progress colour range is unknown if pixel colour is blank
         If PixelColour = Nothing Then
+            _Bmp.Dispose()
             Return UploadStatus.Unknown
         End If
         Dim StatusIndex = 0
@@ -40,6 +41,7 @@ Public Class UploadMonitor
             Catch
             End Try
         End If
+        _Bmp.Dispose()
         Return StatusIndex
     End Function
 
@@ -62,10 +64,12 @@ Public Class UploadMonitor
         Dim ScreenWidth As Integer = _Bmp.Width
         ' Exit Function if bitmap is not big enough yet
         If ScreenWidth <= x Or ScreenHeight <= y Then
+            _Bmp.Dispose()
             Return Nothing
         End If
         ' Get screen pixel colours
         Dim MyPixel As Color = _Bmp.GetPixel(x, y)
+        _Bmp.Dispose()
         Return MyPixel
     End Function
 

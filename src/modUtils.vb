@@ -21,8 +21,9 @@ Module modUtils
         Dim ConfigFile As String
         ConfigFile = ConfigFilePath("config.sh")
         If ConfigFile <> "" Then
+            Dim SR As IO.StreamReader = Nothing
             Try
-                Dim SR As New IO.StreamReader(ConfigFile)
+                SR = New IO.StreamReader(ConfigFile)
                 Dim line As String
                 Dim ConfigValue As String
                 line = SR.ReadLine
@@ -87,6 +88,8 @@ Module modUtils
                 Diag.WriteLine("Error reading config settings from " & ConfigFile & ". " & ex.Message)
                 ' The log is written to disk at once, so the failure is recorded right away.
                 Diag.Save("Diag.txt")
+            Finally
+                If SR IsNot Nothing Then SR.Close()
             End Try
         Else
             Diag.WriteLine("Stored / default settings used:")

@@ -5,6 +5,7 @@
 Namespace Global.System.Management
 
     Public Class ManagementObjectSearcher
+        Implements IDisposable
         Private ReadOnly Query As String
 
         Public Sub New(QueryString As String)
@@ -27,6 +28,10 @@ Namespace Global.System.Management
             End If
             Return Devices
         End Function
+
+        ' Holds nothing to release.
+        Public Sub Dispose() Implements IDisposable.Dispose
+        End Sub
     End Class
 
     Public Class ManagementObjectCollection
