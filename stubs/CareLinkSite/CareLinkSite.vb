@@ -52,6 +52,8 @@ Module CareLinkSite
                     If Form("j_username") = Options("user") AndAlso Form("j_password") = Options("password") Then
                         Dim Id As String = Guid.NewGuid.ToString("N")
                         Sessions.Add(Id)
+                        ' Each sign-in opens the plugin afresh, for a new upload.
+                        PluginOpened = Nothing : UploadStarted = Nothing
                         Response.AppendCookie(New Net.Cookie("JSESSIONID", Id, "/"))
                         Response.Redirect("/patient/main/home.do")
                         Return
