@@ -23,17 +23,17 @@ Public Class UploadMonitor
             Return UploadStatus.Unknown
         End If
         Dim StatusIndex = 0
-        Dim MyLeft As Integer = MyStatuses.Count
-        ' A match exits with its 1-based position. With no match the loop ends at MyLeft+1 = 4,
+        Dim StatusCount As Integer = MyStatuses.Count
+        ' A match exits with its 1-based position. With no match the loop ends at StatusCount+1 = 4,
         ' which is NA.
-        For StatusIndex = 1 To MyLeft
+        For StatusIndex = 1 To StatusCount
             If PixelColour = MyStatuses(StatusIndex - 1) Then
                 Exit For
             End If
         Next
-        ' 3 is Red. The capture and log go beside the executable, and failures while saving are
+        ' Red: the capture and log go beside the executable, and failures while saving are
         ' ignored.
-        If StatusIndex = 3 Then
+        If StatusIndex = UploadStatus.Red Then
             Try
                 _Bmp.Save(IO.Path.Combine(My.Application.Info.DirectoryPath, "Upload_Error.bmp"))
                 Diag.WriteLine("Upload_Error.bmp saved")
@@ -74,10 +74,10 @@ Public Class UploadMonitor
     End Function
 
     Public Shared Function StatusFromString(Name As String) As UploadStatus
-        Dim ReasonCode As UploadStatus
+        Dim Status As UploadStatus
         ' TryParse is case-sensitive and also accepts numeric text, so "3" gives Red.
-        If [Enum].TryParse(Name, ReasonCode) Then
-            Return ReasonCode
+        If [Enum].TryParse(Name, Status) Then
+            Return Status
         Else
             Return UploadStatus.Unknown
         End If
