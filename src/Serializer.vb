@@ -33,9 +33,7 @@ Public Class Serializer
             X = New Xml.Serialization.XmlSerializer(GetType(Routine))
             ' Any failure, such as a missing file, shows a message box and returns Nothing.
             Using Reader As System.IO.Stream = New System.IO.FileStream(FileName, System.IO.FileMode.Open)
-                Dim Result As Routine
-                Result = DirectCast(X.Deserialize(Reader), Routine)
-                Return Result
+                Return DirectCast(X.Deserialize(Reader), Routine)
             End Using
         Catch ex As Exception
             MsgBox("Error opening " & FileName & ": " & ex.Message)

@@ -321,8 +321,7 @@ Module modUtils
         ' index just after the match. Example: TextAfter("Key=Value", "=") gives i=4 and returns
         ' "Value".
         Dim i As Integer = InStr(SourceText, FindText, CompareMethod.Text)
-        Dim rc As String = SourceText.Substring(i + FindText.Length - 1, SourceText.Length - (i + FindText.Length - 1))
-        Return rc
+        Return SourceText.Substring(i + FindText.Length - 1, SourceText.Length - (i + FindText.Length - 1))
     End Function
 
     Public Function TextUpTo(SourceText As String, FindText As String) As String
@@ -358,9 +357,9 @@ Module modUtils
                 SR.Close()
 
                 If LocaleDateFormats.Select(Function(x) x.Locale).Contains(Locale) Then
-                    Dim DateTimeFormat As String = LocaleDateFormats.Where(Function(x) x.Locale = Locale).First.DateFormat
-                    Diag.WriteLine("Dateformat for " & Locale & " found: " & DateTimeFormat)
-                    rc = DateTimeFormat
+                    Dim DateFormat As String = LocaleDateFormats.Where(Function(x) x.Locale = Locale).First.DateFormat
+                    Diag.WriteLine("Dateformat for " & Locale & " found: " & DateFormat)
+                    rc = DateFormat
                 Else
                     Diag.WriteLine("Timestamp for " & Locale & " not found")
                     rc = ""
